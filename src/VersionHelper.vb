@@ -1,0 +1,9 @@
+Imports System.Reflection
+
+Public Class VersionHelper
+    ' Helper for version retrieval
+    Public Shared Function GetVersion() As String
+        ' Reads the file version, not AssemblyVersion; this assembly must declare the attribute.
+        Return CType(Assembly.GetExecutingAssembly().GetCustomAttribute(GetType(AssemblyFileVersionAttribute)), AssemblyFileVersionAttribute).Version
+    End Function
+End Class
