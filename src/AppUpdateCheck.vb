@@ -31,7 +31,7 @@ Module AppUpdateCheck
                 End If
 
             Else
-                Const APP As String = "C:\CYNORENMobile\SSEInternetUpdater.exe"
+                Dim APP As String = IO.Path.Combine(My.Settings.DataFolder, "SSEInternetUpdater.exe")
                 Const ARGUMENTS As String = "/CHECK /AUTO /NOANIM /SILENT"
 
                 ' Prepare the process to run

@@ -13,7 +13,7 @@ Public Class AuthLogger
     ''' <summary>
     ''' Each method creates this folder on demand, so callers need not prepare it.
     ''' </summary>
-    Private Shared ReadOnly AuthLogBasePath As String = "C:\CYNORENMobile\auth"
+    Private Shared ReadOnly AuthLogBasePath As String = Path.Combine(My.Settings.DataFolder, "auth")
 
     ''' <summary>
     ''' Unlike the logging methods, "DEMO" gets no special case here, so it clears auth_DEMO.log

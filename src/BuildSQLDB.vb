@@ -427,8 +427,8 @@ Module BuildSQLDB
                 ' The folder must already exist, because opening a connection creates the file but
                 ' not the directory. The demo and per-user names keep each build separate.
                 Dim tempDbPath As String = If(HTTPSUpload.DemoMode,
-                    "C:\CYNORENMobile\CYNORENMobile_demo1_temp.db3",
-                    "C:\CYNORENMobile\CYNORENMobile_" & CYNORENMobileDBBuild.CYNORENUsername & "_temp.db3")
+                    Path.Combine(My.Settings.DataFolder, "CYNORENMobile_demo1_temp.db3"),
+                    Path.Combine(My.Settings.DataFolder, "CYNORENMobile_" & CYNORENMobileDBBuild.CYNORENUsername & "_temp.db3"))
 
                 ' Create the target connection 
                 Using targetConn As New SQLiteConnection("Data Source=" & tempDbPath & ";Version=3;UTF8Encoding=True;Page Size=4096;Cache Size=2000;Journal Mode=DELETE;synchronous=FULL;")
@@ -448,14 +448,14 @@ Module BuildSQLDB
 
             ' Now rename temp file to final name
             Dim finalPath As String = If(HTTPSUpload.DemoMode,
-                "C:\CYNORENMobile\CYNORENMobile_demo1.db3",
-                "C:\CYNORENMobile\CYNORENMobile_" & CYNORENMobileDBBuild.CYNORENUsername & ".db3")
+                Path.Combine(My.Settings.DataFolder, "CYNORENMobile_demo1.db3"),
+                Path.Combine(My.Settings.DataFolder, "CYNORENMobile_" & CYNORENMobileDBBuild.CYNORENUsername & ".db3"))
 
             ' This must equal tempDbPath above. Otherwise the compaction and the move act on a
             ' file that was never written.
             Dim tempPath As String = If(HTTPSUpload.DemoMode,
-                "C:\CYNORENMobile\CYNORENMobile_demo1_temp.db3",
-                "C:\CYNORENMobile\CYNORENMobile_" & CYNORENMobileDBBuild.CYNORENUsername & "_temp.db3")
+                Path.Combine(My.Settings.DataFolder, "CYNORENMobile_demo1_temp.db3"),
+                Path.Combine(My.Settings.DataFolder, "CYNORENMobile_" & CYNORENMobileDBBuild.CYNORENUsername & "_temp.db3"))
 
             ' Perform database compaction to recover dead space and optimize storage
             Try

@@ -9,9 +9,9 @@ Imports Newtonsoft.Json
 Public Class CYNORENMobileDBBuild
     Public Shared connectionstring As String
     Public Shared Con As OleDbConnection
-    Public Shared DBName As String = "C:\CYNORENMobile\LoggedMobile.mdb" 'used for updating with logs and addresses
-    Public Shared dtset As String = "C:\DataAir\dtset.mdb" 'used to read data into access temp table for import into SQLite
-    Public Shared logfilepath As String = "C:\CYNORENMobile\MobileDBBuilderLog.html" 'sets the path for the html log file that is produced
+    Public Shared DBName As String = Path.Combine(My.Settings.DataFolder, "LoggedMobile.mdb") 'used for updating with logs and addresses
+    Public Shared dtset As String = My.Settings.dtset 'used to read data into access temp table for import into SQLite
+    Public Shared logfilepath As String = Path.Combine(My.Settings.DataFolder, "MobileDBBuilderLog.html") 'sets the path for the html log file that is produced
     Public Shared firstArg As String
     ''' <summary>
     ''' Counts failures. Every gated build step runs only while this is zero. Nothing in this form
@@ -635,7 +635,7 @@ Public Class CYNORENMobileDBBuild
                 Try
                     ' Same folder as DBName. The failed and dropped record files are expected in
                     ' this directory.
-                    Dim lastFailedRecordsPath As String = System.IO.Path.Combine("C:\CYNORENMobile", "LastFailedRecords.json")
+                    Dim lastFailedRecordsPath As String = System.IO.Path.Combine(My.Settings.DataFolder, "LastFailedRecords.json")
                     If System.IO.File.Exists(lastFailedRecordsPath) Then
                         Dim failedRecordsJson As String = System.IO.File.ReadAllText(lastFailedRecordsPath)
                         Dim failedRecords As Newtonsoft.Json.Linq.JArray = Newtonsoft.Json.Linq.JArray.Parse(failedRecordsJson)
@@ -708,7 +708,7 @@ Public Class CYNORENMobileDBBuild
                 Me.Invoke(New Action(AddressOf CheckForFailedRecords))
                 Return
             End If
-            Dim failedFilePath As String = System.IO.Path.Combine("C:\CYNORENMobile", "LastFailedRecords.json")
+            Dim failedFilePath As String = System.IO.Path.Combine(My.Settings.DataFolder, "LastFailedRecords.json")
 
             If System.IO.File.Exists(failedFilePath) Then
                 Dim failedRecordsJson As String = System.IO.File.ReadAllText(failedFilePath)
@@ -747,7 +747,7 @@ Public Class CYNORENMobileDBBuild
                 Me.Invoke(New Action(AddressOf CheckForDroppedRecords))
                 Return
             End If
-            Dim droppedFilePath As String = System.IO.Path.Combine("C:\CYNORENMobile", "DroppedRecords.json")
+            Dim droppedFilePath As String = System.IO.Path.Combine(My.Settings.DataFolder, "DroppedRecords.json")
 
             If System.IO.File.Exists(droppedFilePath) Then
                 Dim droppedRecordsJson As String = System.IO.File.ReadAllText(droppedFilePath)

@@ -28,7 +28,7 @@ Public Class DroppedRecordsViewer
         Try
             ' This path is repeated in btnClear_Click and SaveDroppedRecords, and all three must
             ' stay the same.
-            Dim filePath As String = Path.Combine("C:\CYNORENMobile", "DroppedRecords.json")
+            Dim filePath As String = Path.Combine(My.Settings.DataFolder, "DroppedRecords.json")
 
             If Not File.Exists(filePath) Then
                 lblStatus.Text = "No discarded records file found"
@@ -152,7 +152,7 @@ Public Class DroppedRecordsViewer
 
         If result = DialogResult.Yes Then
             Try
-                Dim filePath As String = Path.Combine("C:\CYNORENMobile", "DroppedRecords.json")
+                Dim filePath As String = Path.Combine(My.Settings.DataFolder, "DroppedRecords.json")
                 ' If the file is already gone, nothing is cleared, no message appears and the
                 ' dialog stays open.
                 If File.Exists(filePath) Then
@@ -235,8 +235,8 @@ Public Class DroppedRecordsViewer
 
     Private Sub SaveDroppedRecords()
         Try
-            Dim filePath As String = Path.Combine("C:\CYNORENMobile", "DroppedRecords.json")
-            Dim dataFolder As String = "C:\CYNORENMobile"
+            Dim filePath As String = Path.Combine(My.Settings.DataFolder, "DroppedRecords.json")
+            Dim dataFolder As String = My.Settings.DataFolder
 
             ' Ensure directory exists
             If Not Directory.Exists(dataFolder) Then

@@ -11,9 +11,9 @@ Imports System.Threading
 Imports Newtonsoft.Json.Linq
 
 Module UploadFile
-    Private Const FtpHost As String = "203.0.113.10"
+    Private ReadOnly FtpHost As String = My.Settings.FtpHost
     Private Const FtpPort As Integer = 21
-    Private Const CredFilePath As String = "C:\CYNORENMobile\credentials.dat"
+    Private ReadOnly CredFilePath As String = Path.Combine(My.Settings.DataFolder, "credentials.dat")
 
     Public username As String = ""
     Public password As String = ""
@@ -51,18 +51,18 @@ Module UploadFile
     ' Dynamic server URL based on mode - now uses CYNORENUsername for live mode
     Private Function GetServerUrl() As String
         If HTTPSUpload.DemoMode = False Then
-            Return "https://www.dbportal.example/CYNORENMobile/php_scripts/database_upload.php?username=" & CYNORENMobileDBBuild.CYNORENUsername
+            Return My.Settings.ServerUrl & "database_upload.php?username=" & CYNORENMobileDBBuild.CYNORENUsername
         Else
-            Return "https://www.dbportal.example/CYNORENMobile/php_scripts/database_upload.php?demo=true"
+            Return My.Settings.ServerUrl & "database_upload.php?demo=true"
         End If
     End Function
 
     ' Separate DB file path for live mode based on CYNORENUsername
     Private Function GetFilePath() As String
         If HTTPSUpload.DemoMode = False Then
-            Return "C:\CYNORENMobile\CYNORENMobile_" & CYNORENMobileDBBuild.CYNORENUsername & ".db3"
+            Return Path.Combine(My.Settings.DataFolder, "CYNORENMobile_" & CYNORENMobileDBBuild.CYNORENUsername & ".db3")
         Else
-            Return "C:\CYNORENMobile\CYNORENMobile_demo1.db3"
+            Return Path.Combine(My.Settings.DataFolder, "CYNORENMobile_demo1.db3")
         End If
     End Function
     Private Function GetFtpUploadPath() As String
@@ -118,7 +118,7 @@ Module UploadFile
                 Return False
             End If
 
-            Dim request As HttpWebRequest = DirectCast(WebRequest.Create("https://www.dbportal.example/CYNORENMobile/php_scripts/validate_credentials.php"), HttpWebRequest)
+            Dim request As HttpWebRequest = DirectCast(WebRequest.Create(My.Settings.ServerUrl & "validate_credentials.php"), HttpWebRequest)
             request.Method = "GET"
             request.Timeout = 10000
             request.Credentials = New NetworkCredential(username, password)
@@ -359,9 +359,9 @@ Module UploadFile
             ' Dynamic upload URL based on mode - now uses CYNORENUsername for live mode
             Dim uploadUrl As String
             If HTTPSUpload.DemoMode Then
-                uploadUrl = "https://www.dbportal.example/CYNORENMobile/php_scripts/database_upload.php?demo=true"
+                uploadUrl = My.Settings.ServerUrl & "database_upload.php?demo=true"
             Else
-                uploadUrl = $"https://www.dbportal.example/CYNORENMobile/php_scripts/database_upload.php?username={CYNORENMobileDBBuild.CYNORENUsername}"
+                uploadUrl = My.Settings.ServerUrl & $"database_upload.php?username={CYNORENMobileDBBuild.CYNORENUsername}"
             End If
 
             Logger.Log(CYNORENMobileDBBuild.logfilepath, $"Uploading to HTTPS URL: {uploadUrl}", LogLevel.Info)
@@ -470,9 +470,9 @@ Module UploadFile
             ' First, try chunked upload endpoint
             Dim uploadUrl As String
             If HTTPSUpload.DemoMode Then
-                uploadUrl = "https://www.dbportal.example/CYNORENMobile/php_scripts/database_upload_chunked.php?demo=true"
+                uploadUrl = My.Settings.ServerUrl & "database_upload_chunked.php?demo=true"
             Else
-                uploadUrl = $"https://www.dbportal.example/CYNORENMobile/php_scripts/database_upload_chunked.php?username={CYNORENMobileDBBuild.CYNORENUsername}"
+                uploadUrl = My.Settings.ServerUrl & $"database_upload_chunked.php?username={CYNORENMobileDBBuild.CYNORENUsername}"
             End If
 
             ' Compute deterministic session id so retries can resume
@@ -622,7 +622,7 @@ Module UploadFile
     ' --- Helper: compute deterministic session id ---
     Private Function ComputeSessionId(user As String, fileName As String, stamp As String) As String
         Dim raw As String = $"{user}|{fileName}|{stamp}"
-        Using sha As Security.Cryptography.SHA256 = Security.Cryptography.SHA256.Create()
+        Using sha As SHA256 = SHA256.Create()
             Dim bytes() As Byte = System.Text.Encoding.UTF8.GetBytes(raw)
             Dim hash() As Byte = sha.ComputeHash(bytes)
             Dim sb As New System.Text.StringBuilder(hash.Length * 2)
@@ -638,9 +638,9 @@ Module UploadFile
         Try
             Dim statusUrl As String
             If HTTPSUpload.DemoMode Then
-                statusUrl = $"https://www.dbportal.example/CYNORENMobile/php_scripts/database_upload_chunked.php?demo=true&action=status&session={sessionId}"
+                statusUrl = My.Settings.ServerUrl & $"database_upload_chunked.php?demo=true&action=status&session={sessionId}"
             Else
-                statusUrl = $"https://www.dbportal.example/CYNORENMobile/php_scripts/database_upload_chunked.php?username={CYNORENMobileDBBuild.CYNORENUsername}&action=status&session={sessionId}"
+                statusUrl = My.Settings.ServerUrl & $"database_upload_chunked.php?username={CYNORENMobileDBBuild.CYNORENUsername}&action=status&session={sessionId}"
             End If
 
             Dim request As HttpWebRequest = DirectCast(WebRequest.Create(statusUrl), HttpWebRequest)
@@ -748,9 +748,9 @@ Module UploadFile
             ' Construct verification URL
             Dim verifyUrl As String
             If HTTPSUpload.DemoMode Then
-                verifyUrl = $"https://www.dbportal.example/CYNORENMobile/php_scripts/get-file-info.php?demo=true&filename={fileName}"
+                verifyUrl = My.Settings.ServerUrl & $"get-file-info.php?demo=true&filename={fileName}"
             Else
-                verifyUrl = $"https://www.dbportal.example/CYNORENMobile/php_scripts/get-file-info.php?username={CYNORENMobileDBBuild.CYNORENUsername}&filename={fileName}"
+                verifyUrl = My.Settings.ServerUrl & $"get-file-info.php?username={CYNORENMobileDBBuild.CYNORENUsername}&filename={fileName}"
             End If
 
             ' Create HTTP request
@@ -863,7 +863,7 @@ Module UploadFile
         End If
 
         Try
-            Dim directoryPath As String = "C:\CYNORENMobile"
+            Dim directoryPath As String = My.Settings.DataFolder
             If Not Directory.Exists(directoryPath) Then
                 Directory.CreateDirectory(directoryPath)
                 Logger.Log(CYNORENMobileDBBuild.logfilepath, $"Created directory: {directoryPath}", LogLevel.Info)
