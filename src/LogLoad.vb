@@ -38,8 +38,8 @@ Module LogLoad
         Next
         records.AddRange(ReadRecords(FailedRecordsPath))
 
-        Dim failed As New JArray()
-        Dim dropped As New JArray()
+        Dim failed As New List(Of JObject)()
+        Dim dropped As New List(Of JObject)()
         Dim added As Integer = 0
         Using connection As New OleDbConnection(CYNORENMobileDBBuild.connectionstring & CYNORENMobileDBBuild.DBName & ";")
             connection.Open()
@@ -71,7 +71,7 @@ Module LogLoad
         End Using
 
         If failed.Count > 0 Then
-            File.WriteAllText(FailedRecordsPath, failed.ToString(Newtonsoft.Json.Formatting.Indented), New UTF8Encoding(False))
+            File.WriteAllText(FailedRecordsPath, New JArray(failed).ToString(Newtonsoft.Json.Formatting.Indented), New UTF8Encoding(False))
         ElseIf File.Exists(FailedRecordsPath) Then
             File.Delete(FailedRecordsPath)
         End If
