@@ -28,7 +28,6 @@ Partial Class CredentialForm
 
         ' Message label (full width)
         lblMessage = New Label()
-        lblMessage.Name = "lblMessage"
         lblMessage.Text = "Please enter your CYNOREN portal user name and password."
         lblMessage.AutoSize = False
         lblMessage.Dock = DockStyle.Fill
@@ -39,14 +38,12 @@ Partial Class CredentialForm
         ' User name
         mainPanel.Controls.Add(New Label() With {.Text = "User name:", .AutoSize = False, .Dock = DockStyle.Fill, .TextAlign = ContentAlignment.MiddleLeft}, 0, 1)
         txtUsername = New TextBox()
-        txtUsername.Name = "txtUsername"
         txtUsername.Dock = DockStyle.Fill
         mainPanel.Controls.Add(txtUsername, 1, 1)
 
         ' Password (masked)
         mainPanel.Controls.Add(New Label() With {.Text = "Password:", .AutoSize = False, .Dock = DockStyle.Fill, .TextAlign = ContentAlignment.MiddleLeft}, 0, 2)
         txtPassword = New TextBox()
-        txtPassword.Name = "txtPassword"
         txtPassword.Dock = DockStyle.Fill
         txtPassword.UseSystemPasswordChar = True
         mainPanel.Controls.Add(txtPassword, 1, 2)
@@ -59,13 +56,11 @@ Partial Class CredentialForm
         buttonPanel.Height = 50
 
         btnCancel = New Button()
-        btnCancel.Name = "btnCancel"
         btnCancel.Text = "Cancel"
         btnCancel.Size = New Size(100, 30)
         AddHandler btnCancel.Click, AddressOf btnCancel_Click
 
         btnSave = New Button()
-        btnSave.Name = "btnSave"
         btnSave.Text = "Save"
         btnSave.Size = New Size(100, 30)
         btnSave.BackColor = Color.FromArgb(40, 167, 69)

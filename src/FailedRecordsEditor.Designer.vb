@@ -37,7 +37,6 @@ Partial Class FailedRecordsEditor
 
         ' Status label (full width)
         lblStatus = New Label()
-        lblStatus.Name = "lblStatus"
         lblStatus.Text = ""
         lblStatus.AutoSize = False
         lblStatus.Dock = DockStyle.Fill
@@ -48,7 +47,6 @@ Partial Class FailedRecordsEditor
 
         ' Record number label (full width)
         lblRecordNumber = New Label()
-        lblRecordNumber.Name = "lblRecordNumber"
         lblRecordNumber.Text = "No failed records found"
         lblRecordNumber.AutoSize = False
         lblRecordNumber.Dock = DockStyle.Fill
@@ -60,7 +58,6 @@ Partial Class FailedRecordsEditor
         For i As Integer = 0 To FieldKeys.Length - 1
             mainPanel.Controls.Add(New Label() With {.Text = FieldLabels(i), .AutoSize = False, .Dock = DockStyle.Fill, .TextAlign = ContentAlignment.MiddleLeft}, 0, i + 2)
             Dim box As New TextBox()
-            box.Name = "txt" & FieldKeys(i)
             box.Dock = DockStyle.Fill
             box.BackColor = Color.White
             fieldBoxes(FieldKeys(i)) = box
@@ -70,7 +67,6 @@ Partial Class FailedRecordsEditor
         ' Fail Reason (read-only, highlighted)
         mainPanel.Controls.Add(New Label() With {.Text = "Fail Reason:", .AutoSize = False, .Dock = DockStyle.Fill, .TextAlign = ContentAlignment.MiddleLeft}, 0, 18)
         txtFailReason = New TextBox()
-        txtFailReason.Name = "txtFailReason"
         txtFailReason.ReadOnly = True
         txtFailReason.Dock = DockStyle.Fill
         txtFailReason.BackColor = Color.White
@@ -84,7 +80,6 @@ Partial Class FailedRecordsEditor
         buttonPanel.Padding = New Padding(10)
 
         btnDelete = New Button()
-        btnDelete.Name = "btnDelete"
         btnDelete.Text = "Delete"
         btnDelete.Size = New Size(100, 30)
         btnDelete.BackColor = Color.Red
@@ -92,7 +87,6 @@ Partial Class FailedRecordsEditor
         AddHandler btnDelete.Click, AddressOf btnDelete_Click
 
         btnSave = New Button()
-        btnSave.Name = "btnSave"
         btnSave.Text = "Save"
         btnSave.Size = New Size(100, 30)
         btnSave.BackColor = Color.FromArgb(40, 167, 69)
@@ -100,19 +94,16 @@ Partial Class FailedRecordsEditor
         AddHandler btnSave.Click, AddressOf btnSave_Click
 
         btnClose = New Button()
-        btnClose.Name = "btnClose"
         btnClose.Text = "Close"
         btnClose.Size = New Size(100, 30)
         AddHandler btnClose.Click, AddressOf btnClose_Click
 
         btnNext = New Button()
-        btnNext.Name = "btnNext"
         btnNext.Text = "Next >"
         btnNext.Size = New Size(80, 30)
         AddHandler btnNext.Click, AddressOf btnNext_Click
 
         btnPrevious = New Button()
-        btnPrevious.Name = "btnPrevious"
         btnPrevious.Text = "< Previous"
         btnPrevious.Size = New Size(80, 30)
         AddHandler btnPrevious.Click, AddressOf btnPrevious_Click

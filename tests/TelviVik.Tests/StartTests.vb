@@ -1,0 +1,57 @@
+Imports TelviVik
+
+Public Class StartTests
+    Public Sub New()
+        ResetData()
+    End Sub
+
+    <Fact>
+    Public Sub Start_ReadsTheUserChecksTheCredentialsAndEnablesTheJobs()
+        CYNORENMobileDBBuild.CYNORENUsername = Nothing
+        Using form As New CYNORENMobileDBBuild()
+            form.Show()
+            Assert.Equal("CYNOREN Mobile DB Build v1.0", form.Text)
+            Assert.Equal("testmember", CYNORENMobileDBBuild.CYNORENUsername)
+            Assert.True(form.Button1.Enabled AndAlso form.Button3.Enabled)
+            Assert.Equal("", form.lblStatus.Text)
+            Assert.Contains("Using the latest driver: 16.0", LogText())
+            Assert.Contains("testmemberMachine " & Environment.MachineName & " - Start of Run", LogText())
+            Assert.Contains("User credentials validated successfully", LogText())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Start_WithCredentialsThePortalRefuses_LeavesTheJobsDisabled()
+        UploadFile.SaveCredentials("member", "wrong")
+        Using form As New CYNORENMobileDBBuild()
+            Dim dialogs As List(Of String) = AnsweringDialogs("Cancel", Sub() form.Show())
+            Assert.Equal("Your stored credentials are invalid. Please update them to continue. | User name: | Password:", dialogs.Single())
+            Assert.Equal("Error: Valid credentials are required to use the application", form.lblStatus.Text)
+        End Using
+    End Sub
+
+    <Theory>
+    <InlineData(1, "No application updates available")>
+    <InlineData(2, "Application is now using version: 1.0.0.0")>
+    <InlineData(22, "User declined application update - using version: 1.0.0.0")>
+    Public Sub UpdateCheck_LogsWhatTheUpdaterReports(exitCode As Integer, logged As String)
+        Environment.SetEnvironmentVariable("SSE_UPDATER_EXIT_CODE", exitCode.ToString())
+        Try
+            AppUpdateCheck.AppCheck()
+        Finally
+            Environment.SetEnvironmentVariable("SSE_UPDATER_EXIT_CODE", "1")
+        End Try
+        Assert.Equal(exitCode, AppUpdateCheck.exitCode)
+        Assert.Contains(logged, LogText())
+    End Sub
+
+    <Fact>
+    Public Sub Exit_ClosesTheProgram()
+        Dim form As New CYNORENMobileDBBuild()
+        form.Show()
+        form.Button2.PerformClick()
+        Assert.False(form.Visible)
+        ' Takes the quit message that Application.Exit leaves, which would end the next test's dialogs at once.
+        Application.DoEvents()
+    End Sub
+End Class
