@@ -24,7 +24,7 @@ Public Class StartTests
     Public Sub Start_WithCredentialsThePortalRefuses_LeavesTheJobsDisabled()
         UploadFile.SaveCredentials("member", "wrong")
         Using form As New CYNORENMobileDBBuild()
-            Dim dialogs As List(Of String) = AnsweringDialogs("Cancel", Sub() form.Show())
+            Dim dialogs As List(Of String) = AnsweringDialogs(Sub() form.Show(), "Cancel")
             Assert.Equal("Your stored credentials are invalid. Please update them to continue. | User name: | Password:", dialogs.Single())
             Assert.Equal("Error: Valid credentials are required to use the application", form.lblStatus.Text)
         End Using

@@ -44,6 +44,7 @@ Public Module TestEnvironment
     Private Sub FillDataFolder()
         If Directory.Exists(DataFolder) Then Directory.Delete(DataFolder, True)
         Directory.CreateDirectory(DataFolder)
+        If Directory.Exists(Path.Combine(PortalStorage, "logs")) Then Directory.Delete(Path.Combine(PortalStorage, "logs"), True)
         Directory.CreateDirectory(Path.GetDirectoryName(TelviVik.My.MySettings.Default.dtset))
         File.Copy(Path.Combine(Output, "SSEInternetUpdater.exe"), Path.Combine(DataFolder, "SSEInternetUpdater.exe"))
         RunSql(TelviVik.CYNORENMobileDBBuild.DBName, File.ReadAllText(Path.Combine(Output, "Schema", "LoggedMobile.sql")) & File.ReadAllText(Path.Combine(Output, "Data", "member.sql")))
@@ -82,18 +83,22 @@ Public Module TestEnvironment
     End Function
 
     ''' <summary>
-    ''' Answers each dialog or message box that opens while the action runs with its button of that text,
-    ''' and returns the dialogs' texts.
+    ''' While the action runs, clicks in the dialogs and message boxes that it opens the buttons of these texts,
+    ''' one after the other, and returns the labels of the dialogs it clicked in.
     ''' </summary>
-    Public Function AnsweringDialogs(answer As String, action As Action) As List(Of String)
+    Public Function AnsweringDialogs(action As Action, ParamArray answers As String()) As List(Of String)
         Dim seen As New List(Of String)
+        Dim pending As New Queue(Of String)(answers)
         Using timer As New Timer() With {.Interval = 100}
             AddHandler timer.Tick, Sub()
-                                       For Each dialog As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal).ToList()
-                                           Dim controls As IEnumerable(Of Control) = Descendants(dialog)
-                                           seen.Add(String.Join(" | ", controls.OfType(Of Label)().Select(Function(l) l.Text)))
-                                           controls.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = answer).PerformClick()
-                                       Next
+                                       Dim dialog As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Modal)
+                                       If dialog Is Nothing OrElse pending.Count = 0 Then Return
+                                       Dim controls As IEnumerable(Of Control) = Descendants(dialog)
+                                       Dim button As Button = controls.OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = pending.Peek())
+                                       If button Is Nothing Then Return
+                                       seen.Add(String.Join(" | ", controls.OfType(Of Label)().Select(Function(l) l.Text)))
+                                       pending.Dequeue()
+                                       button.PerformClick()
                                    End Sub
             timer.Start()
             action()
