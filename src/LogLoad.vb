@@ -45,28 +45,29 @@ Module LogLoad
             connection.Open()
             For Each record As JObject In records
                 record.Remove("failReason")
+                Dim failReason As String = Nothing
                 Dim aircraftId As Integer
                 Dim logDate As DateTime
                 If Not Integer.TryParse(record("AircraftID")?.ToString(), aircraftId) OrElse CInt(Scalar(connection, "SELECT COUNT(*) FROM tbldataset WHERE ID = ?", aircraftId)) = 0 Then
-                    record("failReason") = "Aircraft not found"
-                    failed.Add(record)
+                    failReason = "Aircraft not found"
                 ElseIf Not DateTime.TryParse(record("date")?.ToString(), logDate) Then
-                    record("failReason") = "Invalid date"
-                    failed.Add(record)
+                    failReason = "Invalid date"
                 ElseIf CInt(Scalar(connection, "SELECT COUNT(*) FROM logllp WHERE ID = ? AND Registration = ? AND [when] = ?", aircraftId, record("registration")?.ToString(), logDate)) > 0 Then
                     record("dropReason") = "Duplicate record"
                     dropped.Add(record)
                     Logger.Log(logLoadFilePath, $"Discarded duplicate record: aircraft {aircraftId}, {record("registration")}, {record("date")}", LogLevel.Warning)
-                    Continue For
                 Else
                     Dim values As Object() = RecordKeys.Select(Function(key) CObj(record(key)?.ToString())).ToArray()
                     values(0) = aircraftId
                     values(3) = logDate
                     Scalar(connection, "INSERT INTO logllp (ID, Registration, Aircraft, [when], [Where], Operator, Unit, acCode, TailCode, AircraftName, SpecialMarks, FalseReg, FleetNo, SerialNo, mpdo, Notes) VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?)", values)
                     added += 1
-                    Continue For
                 End If
-                Logger.Log(logLoadFilePath, $"{record("failReason")}: aircraft {record("AircraftID")}, {record("registration")}, {record("date")}", LogLevel.Warning)
+                If failReason IsNot Nothing Then
+                    record("failReason") = failReason
+                    failed.Add(record)
+                    Logger.Log(logLoadFilePath, $"{failReason}: aircraft {record("AircraftID")}, {record("registration")}, {record("date")}", LogLevel.Warning)
+                End If
             Next
         End Using
 
