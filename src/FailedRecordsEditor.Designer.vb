@@ -1,9 +1,8 @@
 Partial Class FailedRecordsEditor
     Inherits System.Windows.Forms.Form
 
-    ' Record keys and their labels, in the order DroppedRecordsViewer shows them
-    Private ReadOnly FieldKeys As String() = {"AircraftID", "registration", "aircraft", "date", "location", "operator", "unit", "acCode",
-        "tailCode", "aircraftName", "specialMarks", "falseReg", "fleetNo", "SerialNo", "mpdo", "notes"}
+    ' The labels of the record keys that Process Logs loads, in the order DroppedRecordsViewer shows them
+    Private ReadOnly FieldKeys As String() = LogLoad.RecordKeys
     Private ReadOnly FieldLabels As String() = {"Aircraft ID:", "Registration:", "Aircraft:", "Date:", "Location:", "Operator:", "Unit:", "AC Code:",
         "Tail Code:", "Aircraft Name:", "Special Marks:", "False Reg:", "Fleet No:", "Serial No:", "MPDO:", "Notes:"}
 

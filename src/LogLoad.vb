@@ -14,8 +14,8 @@ Module LogLoad
     Private ReadOnly FailedRecordsPath As String = Path.Combine(My.Settings.DataFolder, "LastFailedRecords.json")
     Private ReadOnly DroppedRecordsPath As String = Path.Combine(My.Settings.DataFolder, "DroppedRecords.json")
 
-    ' Record keys, in the order of the logllp columns they fill.
-    Private ReadOnly RecordKeys As String() = {"AircraftID", "registration", "aircraft", "date", "location", "operator", "unit", "acCode",
+    ' Record keys, in the order of the logllp columns they fill; the Failed Records editor edits the same keys.
+    Friend ReadOnly RecordKeys As String() = {"AircraftID", "registration", "aircraft", "date", "location", "operator", "unit", "acCode",
         "tailCode", "aircraftName", "specialMarks", "falseReg", "fleetNo", "SerialNo", "mpdo", "notes"}
 
     Public Sub Initialize()
