@@ -64,11 +64,11 @@ Public Class CYNORENMobileDBBuild
             If Not Directory.Exists(logDir) Then
                 Directory.CreateDirectory(logDir)
             End If
-            ' Clear out the per-user auth log at startup
-            AuthLogger.ClearAuthLog(CYNORENUsername)
 
         Catch ex As Exception
             UpdateStatusWithError("Unable to create log directory: " & ex.Message)
+            Button1.Enabled = False
+            Button3.Enabled = False
             Success += 1
             Return
         End Try
@@ -156,8 +156,12 @@ Public Class CYNORENMobileDBBuild
             Success += 1
             Logger.Log(logfilepath, "Error accessing CYNOREN database: " & ex.Message, LogLevel.Error)
             UpdateStatusWithError("Error accessing CYNOREN database: " & ex.Message)
+            Button1.Enabled = False
+            Button3.Enabled = False
             Return
         End Try
+        ' Clear out the per-user auth log at startup, once the user is known
+        AuthLogger.ClearAuthLog(CYNORENUsername)
 
         'Check and load FTP credentials
         Dim validUser = False
@@ -201,6 +205,8 @@ Public Class CYNORENMobileDBBuild
                     ResetStatusDisplay()
                 Else
                     UpdateStatusWithError("Valid credentials are required to use the application")
+                    Button1.Enabled = False
+                    Button3.Enabled = False
                 End If
             End Using
         End If

@@ -65,6 +65,8 @@ Module ConnectionType
                     LatestBitness = "32-bit"
                 End If
             End If
+            ' The drivers are listed newest first, so the first version found is kept.
+            If Not String.IsNullOrEmpty(LatestConnection) Then Exit For
         Next
 
         ' Return the latest available ACE driver if found
@@ -90,13 +92,15 @@ Module ConnectionType
 
         ' An explicit registry view makes the lookup independent of this process's bitness. A
         ' missing key gives Nothing rather than an exception.
-        If RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, expectedViewType).OpenSubKey(keyPath) IsNot Nothing Then
-            ' If the key exists, log the success with the appropriate registry type
-            Logger.Log(CYNORENMobileDBBuild.logfilepath, $"Found ACE driver in {registryType} registry ({If(is64Bit, "64-bit", "32-bit")}): {keyPath}", LogLevel.Info)
-            Return True
-        Else
-            Return False
-        End If
+        Using baseKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, expectedViewType), subKey As RegistryKey = baseKey.OpenSubKey(keyPath)
+            If subKey IsNot Nothing Then
+                ' If the key exists, log the success with the appropriate registry type
+                Logger.Log(CYNORENMobileDBBuild.logfilepath, $"Found ACE driver in {registryType} registry ({If(is64Bit, "64-bit", "32-bit")}): {keyPath}", LogLevel.Info)
+                Return True
+            Else
+                Return False
+            End If
+        End Using
     End Function
 
 End Module

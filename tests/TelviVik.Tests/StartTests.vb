@@ -27,7 +27,29 @@ Public Class StartTests
             Dim dialogs As List(Of String) = AnsweringDialogs(Sub() form.Show(), "Cancel")
             Assert.Equal("Your stored credentials are invalid. Please update them to continue. | User name: | Password:", dialogs.Single())
             Assert.Equal("Error: Valid credentials are required to use the application", form.lblStatus.Text)
+            Assert.False(form.Button1.Enabled OrElse form.Button3.Enabled)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub Start_WithoutTheUserTable_LeavesTheJobsDisabled()
+        RunSql(TelviVik.My.MySettings.Default.dtset, "DROP TABLE MsSysBuilder")
+        Using form As New CYNORENMobileDBBuild()
+            form.Show()
+            Assert.StartsWith("Error: Error accessing CYNOREN database", form.lblStatus.Text)
+            Assert.False(form.Button1.Enabled OrElse form.Button3.Enabled)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AceLookup_PrefersTheNewestInstalledDriver()
+        Const olderDriver As String = "SOFTWARE\Microsoft\Office\12.0"
+        Microsoft.Win32.Registry.LocalMachine.CreateSubKey(olderDriver & "\Access Connectivity Engine\Engines").Close()
+        Try
+            Assert.Equal("Provider=Microsoft.ACE.OLEDB.16.0;Data Source=", ConnectionType.GetACEConnection())
+        Finally
+            Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(olderDriver)
+        End Try
     End Sub
 
     <Theory>
