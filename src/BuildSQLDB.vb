@@ -414,6 +414,7 @@ Module BuildSQLDB
             End If
 
         Catch ex As Exception
+            CYNORENMobileDBBuild.Success += 1
             Logger.Log(CYNORENMobileDBBuild.logfilepath, "SQLite DB build failed: " & ex.Message, LogLevel.Error)
             MessageBox.Show(ex.Message)
             Exit Sub
@@ -513,6 +514,7 @@ Module BuildSQLDB
             Logger.Log(CYNORENMobileDBBuild.logfilepath, "SQLite DB save completed", LogLevel.Info)
 
         Catch ex As Exception
+            CYNORENMobileDBBuild.Success += 1
             Logger.Log(CYNORENMobileDBBuild.logfilepath, "SQLite DB save failed: " & ex.Message, LogLevel.Error)
             MessageBox.Show(ex.Message)
         End Try

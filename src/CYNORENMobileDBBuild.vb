@@ -14,9 +14,8 @@ Public Class CYNORENMobileDBBuild
     Public Shared logfilepath As String = Path.Combine(My.Settings.DataFolder, "MobileDBBuilderLog.html") 'sets the path for the html log file that is produced
     Public Shared firstArg As String
     ''' <summary>
-    ''' Counts failures. Every gated build step runs only while this is zero. Nothing in this form
-    ''' resets it, so a count from Load or an earlier run carries into later runs in the same
-    ''' process.
+    ''' Counts failures. Every gated build step runs only while this is zero. Each Build click sets
+    ''' it back to zero, so a count from Load or an earlier run does not carry into a later build.
     ''' </summary>
     Public Shared Success As Integer = 0 'defines the success counter
     Public Shared DemoMode As Boolean = False 'defines demo mode
@@ -314,6 +313,7 @@ Public Class CYNORENMobileDBBuild
         ' currentOperation must be set before RunWorkerAsync, because ProgressChanged and
         ' RunWorkerCompleted branch on it on the UI thread.
         currentOperation = "BuildDatabase"
+        Success = 0
         bgWorker.RunWorkerAsync()
 
     End Sub

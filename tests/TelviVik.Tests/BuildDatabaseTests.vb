@@ -27,6 +27,7 @@ Public Class BuildDatabaseTests
     Public Sub BuildDatabase_BuildsTheMobileDatabaseFromAccessAndUploadsIt()
         Using ftp As New FtpServer(), form As New CYNORENMobileDBBuild()
             form.Show()
+            CYNORENMobileDBBuild.Success = 1 ' as an earlier build in this session left it
             form.Button1.PerformClick()
             WaitFor(Function() form.Button2.Enabled)
             Assert.Equal("Operation completed successfully", form.lblStatus.Text)
@@ -42,6 +43,18 @@ Public Class BuildDatabaseTests
         Assert.Equal(File.ReadAllBytes(mobileDatabase), File.ReadAllBytes(Path.Combine(uploaded, "CYNORENMobile_testmember.db3")))
         Assert.Equal(3, CInt(JObject.Parse(File.ReadAllText(Path.Combine(uploaded, "db-info.json")))("record_count")))
         Assert.DoesNotContain("ERROR", LogText())
+    End Sub
+
+    <Fact>
+    Public Sub SQLiteBuild_CountsAFailureToLoadOrToSave()
+        RunSql(CYNORENMobileDBBuild.DBName, "INSERT INTO CYNORENMobile (AircraftID, Registration) VALUES (1, 'G-ABCD'), (1, 'G-ABCE');")
+        Assert.Single(AnsweringDialogs(Sub() BuildSQLDB.SQLitebuild(), "OK"))
+        Assert.Equal(1, CYNORENMobileDBBuild.Success)
+
+        RunSql(CYNORENMobileDBBuild.DBName, "DELETE FROM CYNORENMobile WHERE Registration = 'G-ABCE';")
+        Directory.CreateDirectory(mobileDatabase)
+        Assert.Single(AnsweringDialogs(Sub() BuildSQLDB.SQLitebuild(), "OK"))
+        Assert.Equal(2, CYNORENMobileDBBuild.Success)
     End Sub
 
     <Fact>
