@@ -26,6 +26,9 @@ Public Class Logger
                         writer.WriteLine("<tr><th>Date</th><th>Level</th><th>Message</th></tr>")
                     End If
 
+                    ' Outside text such as error messages or server replies is shown as text, not markup.
+                    message = System.Net.WebUtility.HtmlEncode(message)
+
                     ' Determine the log level label and CSS class
                     Dim levelLabel As String
                     Select Case level

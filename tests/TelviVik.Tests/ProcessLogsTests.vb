@@ -45,13 +45,14 @@ Public Class ProcessLogsTests
     <Fact>
     Public Sub ProcessLogs_TriesACorrectedFailureAgain()
         File.WriteAllText(failedFile, "[{""AircraftID"": ""2"", ""registration"": ""G-NONE"", ""date"": ""2024-07-02"", ""location"": ""Luton"", ""failReason"": ""Aircraft not found""},
-                                       {""AircraftID"": ""1"", ""registration"": ""G-ABCD"", ""date"": ""not a date"", ""failReason"": ""Invalid date""}]")
+                                       {""AircraftID"": ""1"", ""registration"": ""G-ABCD"", ""date"": ""<not a date>"", ""failReason"": ""Invalid date""}]")
         CYNORENMobileDBBuild.Instance = New CYNORENMobileDBBuild()
         LogLoad.Initialize()
         LogLoad.ProcessLogFiles()
         Assert.Equal("1 log records added, 1 failed, 0 discarded", CYNORENMobileDBBuild.Instance.lblStatus.Text)
         Assert.Contains("G-NONE 2024-07-02 00:00:00 Luton", LoggedRegistrations())
         Assert.Equal("Invalid date", CStr(JArray.Parse(File.ReadAllText(failedFile)).Single()("failReason")))
+        Assert.Contains("<td class='td-message'>Invalid date: aircraft 1, G-ABCD, &lt;not a date&gt;</td>", LogText(LogLoad.logLoadFilePath))
         Assert.False(File.Exists(droppedFile))
     End Sub
 
