@@ -138,6 +138,7 @@ Module UploadFile
             End Using
         Catch webEx As WebException
             Dim statusCode As Integer = If(webEx.Response IsNot Nothing, CType(CType(webEx.Response, HttpWebResponse).StatusCode, Integer), 0)
+            webEx.Response?.Dispose()
             Logger.Log(CYNORENMobileDBBuild.logfilepath, $"Credential validation failed: {webEx.Message} (Response: {statusCode})", LogLevel.Error)
             Return False
         Catch ex As Exception
@@ -206,8 +207,8 @@ Module UploadFile
             Logger.Log(CYNORENMobileDBBuild.logfilepath, $"Starting FTP upload: {localFilePath} -> {remoteFileName}", LogLevel.Info)
 
             Using ftpClient As New FtpClient(FtpHost, "YOUR_FTP_USERNAME", "YOUR_FTP_PASSWORD", FtpPort)
-                ' Configure FTP client for plain FTP
-                ftpClient.Config.EncryptionMode = FtpEncryptionMode.None
+                ' TLS when the server offers it, plain FTP when it does not
+                ftpClient.Config.EncryptionMode = FtpEncryptionMode.Auto
 
                 ' Increase timeouts to handle large file transfers
                 ftpClient.Config.ConnectTimeout = 300000  ' 5 minutes for connection
@@ -307,6 +308,7 @@ Module UploadFile
                     Logger.Log(CYNORENMobileDBBuild.logfilepath, $"Could not read HTTPS error response: {responseEx.Message}", LogLevel.Error)
                     errorMessage += $" (Could not read response: {responseEx.Message})"
                 End Try
+                ex.Response.Dispose()
             Else
                 Logger.Log(CYNORENMobileDBBuild.logfilepath, "HTTPS upload failed with no response available", LogLevel.Error)
                 errorMessage += " (No response available)"
@@ -440,6 +442,7 @@ Module UploadFile
                     Logger.Log(CYNORENMobileDBBuild.logfilepath, $"Could not read HTTPS error response: {responseEx.Message}", LogLevel.Error)
                     errorMessage += $" (Could not read response: {responseEx.Message})"
                 End Try
+                ex.Response.Dispose()
             Else
                 Logger.Log(CYNORENMobileDBBuild.logfilepath, "HTTPS upload failed with no response available", LogLevel.Error)
                 errorMessage += " (No response available)"
@@ -693,8 +696,8 @@ Module UploadFile
             ' Try FTP verification first
             Try
                 Using ftpClient As New FtpClient(FtpHost, "YOUR_FTP_USERNAME", "YOUR_FTP_PASSWORD", FtpPort)
-                    ' Configure FTP client for plain FTP
-                    ftpClient.Config.EncryptionMode = FtpEncryptionMode.None
+                    ' TLS when the server offers it, plain FTP when it does not
+                    ftpClient.Config.EncryptionMode = FtpEncryptionMode.Auto
 
                     ' Add timeouts to prevent hanging
                     ftpClient.Config.ConnectTimeout = 30000  ' 30 seconds
