@@ -16,8 +16,7 @@ Public Class AuthLogger
     Private Shared ReadOnly AuthLogBasePath As String = Path.Combine(My.Settings.DataFolder, "auth")
 
     ''' <summary>
-    ''' Unlike the logging methods, "DEMO" gets no special case here, so it clears auth_DEMO.log
-    ''' rather than auth.log.
+    ''' Like the logging methods, "DEMO" clears the general auth.log.
     ''' </summary>
     Public Shared Sub ClearAuthLog(Optional username As String = "")
         ' Clear the auth log file for specific user or general auth log
@@ -31,7 +30,7 @@ Public Class AuthLogger
                 End If
 
                 Dim authLogPath As String
-                If String.IsNullOrEmpty(username) Then
+                If String.IsNullOrEmpty(username) OrElse username = "DEMO" Then
                     authLogPath = Path.Combine(AuthLogBasePath, "auth.log")
                 Else
                     authLogPath = Path.Combine(AuthLogBasePath, String.Format("auth_{0}.log", username))

@@ -865,7 +865,10 @@ Public Class CYNORENMobileDBBuild
             path.AddArc(rect.X, rect.Height - radius, radius, radius, 90, 90)
             path.CloseFigure()
 
+            Dim oldRegion As Region = Me.Region
             Me.Region = New Region(path)
+            oldRegion?.Dispose()
+            path.Dispose()
 
             MyBase.OnPaint(e)
         End Sub

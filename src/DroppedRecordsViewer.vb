@@ -199,6 +199,7 @@ Public Class DroppedRecordsViewer
                                     "Delete Record", MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
 
         If result = DialogResult.Yes Then
+            Dim removedRecord = records(currentIndex)
             Try
                 ' Remove the record
                 records.RemoveAt(currentIndex)
@@ -228,6 +229,8 @@ Public Class DroppedRecordsViewer
                 End If
 
             Catch ex As Exception
+                ' The file still holds the record, so it is kept in the list as well.
+                records.Insert(currentIndex, removedRecord)
                 MessageBox.Show($"Error deleting record: {ex.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
         End If
