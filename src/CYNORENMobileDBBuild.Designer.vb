@@ -13,9 +13,9 @@ Partial Class CYNORENMobileDBBuild
             MyBase.Dispose(disposing)
         End Try
     End Sub
-    Friend WithEvents Button1 As Button
-    Friend WithEvents Button2 As Button
-    Friend WithEvents Button3 As Button
+    Friend WithEvents btnBuildDatabase As Button
+    Friend WithEvents btnExit As Button
+    Friend WithEvents btnProcessLogs As Button
     Friend WithEvents btnEditCredentials As Button
     Friend WithEvents btnFailedRecords As Button
     Friend WithEvents btnDroppedRecords As Button
@@ -43,9 +43,9 @@ Partial Class CYNORENMobileDBBuild
         Me.picStatusImage = New System.Windows.Forms.PictureBox()
         Me.ProgressBar1 = New System.Windows.Forms.ProgressBar()
         Me.FlowLayoutPanel1 = New System.Windows.Forms.FlowLayoutPanel()
-        Me.Button1 = New System.Windows.Forms.Button()
-        Me.Button3 = New System.Windows.Forms.Button()
-        Me.Button2 = New System.Windows.Forms.Button()
+        Me.btnBuildDatabase = New System.Windows.Forms.Button()
+        Me.btnProcessLogs = New System.Windows.Forms.Button()
+        Me.btnExit = New System.Windows.Forms.Button()
         Me.btnEditCredentials = New System.Windows.Forms.Button()
         Me.btnFailedRecords = New System.Windows.Forms.Button()
         Me.btnDroppedRecords = New System.Windows.Forms.Button()
@@ -114,9 +114,9 @@ Partial Class CYNORENMobileDBBuild
         'FlowLayoutPanel1
         '
         Me.TableLayoutPanel1.SetColumnSpan(Me.FlowLayoutPanel1, 2)
-        Me.FlowLayoutPanel1.Controls.Add(Me.Button1)
-        Me.FlowLayoutPanel1.Controls.Add(Me.Button3)
-        Me.FlowLayoutPanel1.Controls.Add(Me.Button2)
+        Me.FlowLayoutPanel1.Controls.Add(Me.btnBuildDatabase)
+        Me.FlowLayoutPanel1.Controls.Add(Me.btnProcessLogs)
+        Me.FlowLayoutPanel1.Controls.Add(Me.btnExit)
         Me.FlowLayoutPanel1.Controls.Add(Me.btnEditCredentials)
         Me.FlowLayoutPanel1.Controls.Add(Me.btnFailedRecords)
         Me.FlowLayoutPanel1.Controls.Add(Me.btnDroppedRecords)
@@ -128,46 +128,46 @@ Partial Class CYNORENMobileDBBuild
         Me.FlowLayoutPanel1.Size = New System.Drawing.Size(458, 214)
         Me.FlowLayoutPanel1.TabIndex = 2
         '
-        'Button1
+        'btnBuildDatabase
         '
-        Me.Button1.Location = New System.Drawing.Point(280, 13)
-        Me.Button1.Name = "Button1"
-        Me.Button1.Size = New System.Drawing.Size(150, 30)
-        Me.Button1.TabIndex = 0
-        Me.Button1.Text = "Build Database"
-        Me.Button1.UseVisualStyleBackColor = True
-        Me.Button1.FlatStyle = FlatStyle.Flat
-        Me.Button1.BackColor = Color.FromArgb(0, 122, 204)  ' Bootstrap primary blue
-        Me.Button1.ForeColor = Color.White
+        Me.btnBuildDatabase.Location = New System.Drawing.Point(280, 13)
+        Me.btnBuildDatabase.Name = "btnBuildDatabase"
+        Me.btnBuildDatabase.Size = New System.Drawing.Size(150, 30)
+        Me.btnBuildDatabase.TabIndex = 0
+        Me.btnBuildDatabase.Text = "Build Database"
+        Me.btnBuildDatabase.UseVisualStyleBackColor = True
+        Me.btnBuildDatabase.FlatStyle = FlatStyle.Flat
+        Me.btnBuildDatabase.BackColor = Color.FromArgb(0, 122, 204)  ' Bootstrap primary blue
+        Me.btnBuildDatabase.ForeColor = Color.White
 
-        Me.Button1.Font = New Font("Segoe UI", 9, FontStyle.Regular)
+        Me.btnBuildDatabase.Font = New Font("Segoe UI", 9, FontStyle.Regular)
         '
-        'Button3
+        'btnProcessLogs
         '
-        Me.Button3.Location = New System.Drawing.Point(99, 13)
-        Me.Button3.Name = "Button3"
-        Me.Button3.Size = New System.Drawing.Size(150, 30)
-        Me.Button3.TabIndex = 2
-        Me.Button3.Text = "Process Logs"
-        Me.Button3.UseVisualStyleBackColor = True
-        Me.Button3.FlatStyle = FlatStyle.Flat
-        Me.Button3.BackColor = Color.FromArgb(0, 122, 204)  ' Bootstrap primary blue
-        Me.Button3.ForeColor = Color.White
+        Me.btnProcessLogs.Location = New System.Drawing.Point(99, 13)
+        Me.btnProcessLogs.Name = "btnProcessLogs"
+        Me.btnProcessLogs.Size = New System.Drawing.Size(150, 30)
+        Me.btnProcessLogs.TabIndex = 2
+        Me.btnProcessLogs.Text = "Process Logs"
+        Me.btnProcessLogs.UseVisualStyleBackColor = True
+        Me.btnProcessLogs.FlatStyle = FlatStyle.Flat
+        Me.btnProcessLogs.BackColor = Color.FromArgb(0, 122, 204)  ' Bootstrap primary blue
+        Me.btnProcessLogs.ForeColor = Color.White
 
-        Me.Button3.Font = New Font("Segoe UI", 9, FontStyle.Regular)
+        Me.btnProcessLogs.Font = New Font("Segoe UI", 9, FontStyle.Regular)
         '
-        'Button2
+        'btnExit
         '
-        Me.Button2.Location = New System.Drawing.Point(280, 54)
-        Me.Button2.Name = "Button2"
-        Me.Button2.Size = New System.Drawing.Size(150, 30)
-        Me.Button2.TabIndex = 1
-        Me.Button2.Text = "Exit"
-        Me.Button2.UseVisualStyleBackColor = True
-        Me.Button2.FlatStyle = FlatStyle.Flat
-        Me.Button2.BackColor = Color.FromArgb(220, 53, 69)  ' Bootstrap danger red
-        Me.Button2.ForeColor = Color.White
-        Me.Button2.Font = New Font("Segoe UI", 9, FontStyle.Regular)
+        Me.btnExit.Location = New System.Drawing.Point(280, 54)
+        Me.btnExit.Name = "btnExit"
+        Me.btnExit.Size = New System.Drawing.Size(150, 30)
+        Me.btnExit.TabIndex = 1
+        Me.btnExit.Text = "Exit"
+        Me.btnExit.UseVisualStyleBackColor = True
+        Me.btnExit.FlatStyle = FlatStyle.Flat
+        Me.btnExit.BackColor = Color.FromArgb(220, 53, 69)  ' Bootstrap danger red
+        Me.btnExit.ForeColor = Color.White
+        Me.btnExit.Font = New Font("Segoe UI", 9, FontStyle.Regular)
         '
         'btnEditCredentials
         '

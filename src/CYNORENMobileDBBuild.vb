@@ -28,7 +28,7 @@ Public Class CYNORENMobileDBBuild
     ''' </summary>
     Private currentOperation As String = ""
 
-    Public Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Public Sub CYNORENMobileDBBuild_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' Must be set before anything else. Every shared status method dereferences Instance and
         ' would throw while it is Nothing.
         Instance = Me
@@ -66,8 +66,8 @@ Public Class CYNORENMobileDBBuild
 
         Catch ex As Exception
             UpdateStatusWithError("Unable to create log directory: " & ex.Message)
-            Button1.Enabled = False
-            Button3.Enabled = False
+            btnBuildDatabase.Enabled = False
+            btnProcessLogs.Enabled = False
             Success += 1
             Return
         End Try
@@ -155,8 +155,8 @@ Public Class CYNORENMobileDBBuild
             Success += 1
             Logger.Log(logfilepath, "Error accessing CYNOREN database: " & ex.Message, LogLevel.Error)
             UpdateStatusWithError("Error accessing CYNOREN database: " & ex.Message)
-            Button1.Enabled = False
-            Button3.Enabled = False
+            btnBuildDatabase.Enabled = False
+            btnProcessLogs.Enabled = False
             Return
         End Try
         ' Clear out the per-user auth log at startup, once the user is known
@@ -184,12 +184,12 @@ Public Class CYNORENMobileDBBuild
         ' Build and Process Logs stay disabled unless the credentials pass validation or the
         ' second dialog returns OK.
         If validUser Then
-            Button1.Enabled = True
-            Button3.Enabled = True
+            btnBuildDatabase.Enabled = True
+            btnProcessLogs.Enabled = True
             ResetStatusDisplay()
         Else
-            Button1.Enabled = False
-            Button3.Enabled = False
+            btnBuildDatabase.Enabled = False
+            btnProcessLogs.Enabled = False
             Using credForm As New CredentialForm()
                 If Not UploadFile.CredentialsExist() Then
                     credForm.SetMessage("Please enter your credentials to use the application.")
@@ -199,19 +199,19 @@ Public Class CYNORENMobileDBBuild
                 End If
 
                 If credForm.ShowDialog(Me) = DialogResult.OK Then
-                    Button1.Enabled = True
-                    Button3.Enabled = True
+                    btnBuildDatabase.Enabled = True
+                    btnProcessLogs.Enabled = True
                     ResetStatusDisplay()
                 Else
                     UpdateStatusWithError("Valid credentials are required to use the application")
-                    Button1.Enabled = False
-                    Button3.Enabled = False
+                    btnBuildDatabase.Enabled = False
+                    btnProcessLogs.Enabled = False
                 End If
             End Using
         End If
     End Sub
 
-    Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
+    Private Sub btnExit_Click(sender As Object, e As EventArgs) Handles btnExit.Click
         'closes the form
         Application.Exit()
     End Sub
@@ -269,9 +269,9 @@ Public Class CYNORENMobileDBBuild
             Instance.lblStatus.ForeColor = Color.White
             Instance.lblStatus.BackColor = Color.Red  ' Red for errors
             Instance.ProgressBar1.Visible = False
-            Instance.Button1.Enabled = True
-            Instance.Button2.Enabled = True
-            Instance.Button3.Enabled = True
+            Instance.btnBuildDatabase.Enabled = True
+            Instance.btnExit.Enabled = True
+            Instance.btnProcessLogs.Enabled = True
             Application.DoEvents()
         End If
     End Sub
@@ -303,12 +303,12 @@ Public Class CYNORENMobileDBBuild
     End Sub
 
 
-    Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
+    Private Sub btnBuildDatabase_Click(sender As Object, e As EventArgs) Handles btnBuildDatabase.Click
         ' All three buttons are disabled so RunWorkerAsync cannot be called again while the worker
         ' is busy. BackgroundWorker throws InvalidOperationException in that case.
-        Button1.Enabled = False
-        Button2.Enabled = False
-        Button3.Enabled = False
+        btnBuildDatabase.Enabled = False
+        btnExit.Enabled = False
+        btnProcessLogs.Enabled = False
         StartProgress()
         ' currentOperation must be set before RunWorkerAsync, because ProgressChanged and
         ' RunWorkerCompleted branch on it on the UI thread.
@@ -318,10 +318,10 @@ Public Class CYNORENMobileDBBuild
 
     End Sub
 
-    Private Sub Button3_Click(sender As Object, e As EventArgs) Handles Button3.Click
-        Button1.Enabled = False
-        Button2.Enabled = False
-        Button3.Enabled = False
+    Private Sub btnProcessLogs_Click(sender As Object, e As EventArgs) Handles btnProcessLogs.Click
+        btnBuildDatabase.Enabled = False
+        btnExit.Enabled = False
+        btnProcessLogs.Enabled = False
         StartProgress()
 
         currentOperation = "ProcessLogs"
@@ -684,9 +684,9 @@ Public Class CYNORENMobileDBBuild
         ' Runs after every operation, including failures. The log file itself is deleted only at
         ' startup in Load.
         Logger.CloseLog(logfilepath)
-        Button1.Enabled = True
-        Button2.Enabled = True
-        Button3.Enabled = True
+        btnBuildDatabase.Enabled = True
+        btnExit.Enabled = True
+        btnProcessLogs.Enabled = True
 
         StopProgress()
     End Sub

@@ -28,8 +28,8 @@ Public Class BuildDatabaseTests
         Using ftp As New FtpServer(), form As New CYNORENMobileDBBuild()
             form.Show()
             CYNORENMobileDBBuild.Success = 1 ' as an earlier build in this session left it
-            form.Button1.PerformClick()
-            WaitFor(Function() form.Button2.Enabled)
+            form.btnBuildDatabase.PerformClick()
+            WaitFor(Function() form.btnExit.Enabled)
             Assert.Equal("Operation completed successfully", form.lblStatus.Text)
         End Using
         Assert.Equal({

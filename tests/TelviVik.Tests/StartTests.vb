@@ -12,7 +12,7 @@ Public Class StartTests
             form.Show()
             Assert.Equal("CYNOREN Mobile DB Build v1.0", form.Text)
             Assert.Equal("testmember", CYNORENMobileDBBuild.CYNORENUsername)
-            Assert.True(form.Button1.Enabled AndAlso form.Button3.Enabled)
+            Assert.True(form.btnBuildDatabase.Enabled AndAlso form.btnProcessLogs.Enabled)
             Assert.Equal("", form.lblStatus.Text)
             Assert.Contains("Using the latest driver: 16.0", LogText())
             Assert.Contains("testmemberMachine " & Environment.MachineName & " - Start of Run", LogText())
@@ -27,7 +27,7 @@ Public Class StartTests
             Dim dialogs As List(Of String) = AnsweringDialogs(Sub() form.Show(), "Cancel")
             Assert.Equal("Your stored credentials are invalid. Please update them to continue. | User name: | Password:", dialogs.Single())
             Assert.Equal("Error: Valid credentials are required to use the application", form.lblStatus.Text)
-            Assert.False(form.Button1.Enabled OrElse form.Button3.Enabled)
+            Assert.False(form.btnBuildDatabase.Enabled OrElse form.btnProcessLogs.Enabled)
         End Using
     End Sub
 
@@ -37,7 +37,7 @@ Public Class StartTests
         Using form As New CYNORENMobileDBBuild()
             form.Show()
             Assert.StartsWith("Error: Error accessing CYNOREN database", form.lblStatus.Text)
-            Assert.False(form.Button1.Enabled OrElse form.Button3.Enabled)
+            Assert.False(form.btnBuildDatabase.Enabled OrElse form.btnProcessLogs.Enabled)
         End Using
     End Sub
 
@@ -71,7 +71,7 @@ Public Class StartTests
     Public Sub Exit_ClosesTheProgram()
         Dim form As New CYNORENMobileDBBuild()
         form.Show()
-        form.Button2.PerformClick()
+        form.btnExit.PerformClick()
         Assert.False(form.Visible)
         ' Takes the quit message that Application.Exit leaves, which would end the next test's dialogs at once.
         Application.DoEvents()
