@@ -231,9 +231,9 @@ Module BuildSQLDB
             End Using
 
         Catch ex As Exception
-            ' Each failure path adds one to CYNORENMobileDBBuild.Success. Exit Sub here skips
+            ' Each failure path adds one to CYNORENMobileDBBuild.ErrorCount. Exit Sub here skips
             ' loading and saving.
-            CYNORENMobileDBBuild.Success += 1
+            CYNORENMobileDBBuild.ErrorCount += 1
             Logger.Log(CYNORENMobileDBBuild.logfilepath, "SQLite DB build Part 1 failed: " & ex.Message, LogLevel.Error)
             MessageBox.Show(ex.Message)
             Exit Sub
@@ -408,13 +408,13 @@ Module BuildSQLDB
             Else
                 ' This branch does not return, so the save block below still runs after a
                 ' mismatch.
-                CYNORENMobileDBBuild.Success += 1
+                CYNORENMobileDBBuild.ErrorCount += 1
                 Logger.Log(CYNORENMobileDBBuild.logfilepath, "Records Mismatch - CYNORENMobile = " & CYNORENMobile_rowcount & " SQLite = " & BSReccount, LogLevel.Error)
                 MsgBox("Record Count Mismatch!")
             End If
 
         Catch ex As Exception
-            CYNORENMobileDBBuild.Success += 1
+            CYNORENMobileDBBuild.ErrorCount += 1
             Logger.Log(CYNORENMobileDBBuild.logfilepath, "SQLite DB build failed: " & ex.Message, LogLevel.Error)
             MessageBox.Show(ex.Message)
             Exit Sub
@@ -514,7 +514,7 @@ Module BuildSQLDB
             Logger.Log(CYNORENMobileDBBuild.logfilepath, "SQLite DB save completed", LogLevel.Info)
 
         Catch ex As Exception
-            CYNORENMobileDBBuild.Success += 1
+            CYNORENMobileDBBuild.ErrorCount += 1
             Logger.Log(CYNORENMobileDBBuild.logfilepath, "SQLite DB save failed: " & ex.Message, LogLevel.Error)
             MessageBox.Show(ex.Message)
         End Try

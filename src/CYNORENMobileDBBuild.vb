@@ -17,7 +17,7 @@ Public Class CYNORENMobileDBBuild
     ''' Counts failures. Every gated build step runs only while this is zero. Each Build click sets
     ''' it back to zero, so a count from Load or an earlier run does not carry into a later build.
     ''' </summary>
-    Public Shared Success As Integer = 0 'defines the success counter
+    Public Shared ErrorCount As Integer = 0 'counts the failed steps
     Public Shared DemoMode As Boolean = False 'defines demo mode
     Public Shared hostname As String = Environment.MachineName
     Public Shared CYNORENUsername As String
@@ -68,7 +68,7 @@ Public Class CYNORENMobileDBBuild
             UpdateStatusWithError("Unable to create log directory: " & ex.Message)
             btnBuildDatabase.Enabled = False
             btnProcessLogs.Enabled = False
-            Success += 1
+            ErrorCount += 1
             Return
         End Try
 
@@ -152,7 +152,7 @@ Public Class CYNORENMobileDBBuild
                 End Using
             End Using
         Catch ex As Exception
-            Success += 1
+            ErrorCount += 1
             Logger.Log(logfilepath, "Error accessing CYNOREN database: " & ex.Message, LogLevel.Error)
             UpdateStatusWithError("Error accessing CYNOREN database: " & ex.Message)
             btnBuildDatabase.Enabled = False
@@ -313,7 +313,7 @@ Public Class CYNORENMobileDBBuild
         ' currentOperation must be set before RunWorkerAsync, because ProgressChanged and
         ' RunWorkerCompleted branch on it on the UI thread.
         currentOperation = "BuildDatabase"
-        Success = 0
+        ErrorCount = 0
         bgWorker.RunWorkerAsync()
 
     End Sub
@@ -331,7 +331,7 @@ Public Class CYNORENMobileDBBuild
     ''' <summary>
     ''' Runs on the BackgroundWorker thread. The Access steps depend on each other and must keep
     ''' this order: insert the base rows, normalise registrations, enrich them, tag them, then build
-    ''' and upload SQLite. Each gated step runs only while Success is still zero.
+    ''' and upload SQLite. Each gated step runs only while ErrorCount is still zero.
     ''' </summary>
     Private Sub bgWorker_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles bgWorker.DoWork
         Try
@@ -407,7 +407,7 @@ Public Class CYNORENMobileDBBuild
             ' becomes "ab12c".
             SQLforAccess.AccessSQL("UPDATE CYNORENMobile SET normalisedreg = LCase(Replace(Replace([Registration], '-', ''), ' ', ''))", DBName)
             Logger.Log(logfilepath, "CYNORENMobile DB Build Part 1 Complete", LogLevel.Info)
-            If Success = 0 Then
+            If ErrorCount = 0 Then
                 bgWorker.ReportProgress(20, "Updating aircraft information")
                 ' The first character of the variant is dropped before it is appended. Rows with
                 ' no model or variant match fall out of the INNER JOINs, and their Aircraft value
@@ -423,7 +423,7 @@ Public Class CYNORENMobileDBBuild
                 Logger.Log(logfilepath, "CYNORENMobile Aircraft column updated successfully.", LogLevel.Info)
             End If
             'Reports progress for progress bar. Updates the operator information
-            If Success = 0 Then
+            If ErrorCount = 0 Then
                 bgWorker.ReportProgress(30, "Updating operator information")
                 ' This runs after the base insert, so for UseAsOp rows the comment replaces the
                 ' operator name. It is cut to 100 characters.
@@ -432,7 +432,7 @@ Public Class CYNORENMobileDBBuild
                                 SET CYNORENMobile.registeredowners = LEFT(tbldataset.OpComment, 100) WHERE tbldataset.UseAsOp = Yes;", DBName)
                 Logger.Log(logfilepath, "CYNORENMobile Correct Operator set", LogLevel.Info)
             End If
-            If Success = 0 Then
+            If ErrorCount = 0 Then
                 bgWorker.ReportProgress(40, "Adding additional aircraft details")
                 ' Each IIF keeps the existing value when the source column is Null, so this step
                 ' only fills in values. A Null FKcmxo makes "FKcmxo <> 502" Null, which is treated
@@ -449,7 +449,7 @@ Public Class CYNORENMobileDBBuild
             End If
             'Second SQL Query to populate contemporary data (masked excluded). 
             ''if statement allows Fleetname to remain for other aircraft but updates for FKcmxo > 0 which are dropped due to mask
-            If Success = 0 Then
+            If ErrorCount = 0 Then
                 bgWorker.ReportProgress(50, "Updating military records")
                 ' Limited to rows with FKChild > 0. For these rows AircraftName is overwritten
                 ' whatever FKcmxo is. logunit is built from the unit and the child unit, joined by
@@ -466,7 +466,7 @@ Public Class CYNORENMobileDBBuild
             Logger.Log(logfilepath, "CYNORENMobile Added Units etc for mil records (FKcmxo = 502)", LogLevel.Info)
             'third query for mil unit sqn aircraft history
             'next step takes info from ps Addresses (Projected Registration Address list. Build table of other recorded aircraft per address. If the record has 'UseAsOp' set true, the aircraft is from training notes (log) record & address can be confirmed & used.
-            If Success = 0 Then
+            If ErrorCount = 0 Then
                 bgWorker.ReportProgress(60, "Building UserTag information")
                 ' Each ID's newest log date is joined back to logllp. If two log rows share the
                 ' same latest [when], both are inserted.
@@ -478,7 +478,7 @@ Public Class CYNORENMobileDBBuild
                 Logger.Log(logfilepath, "Completed build UserTag Step 1", LogLevel.Info)
             End If
             'next step seeds the process adding all aircraft to the hex table (used for recently seen in unit (future log add)  
-            If Success = 0 Then
+            If ErrorCount = 0 Then
                 bgWorker.ReportProgress(65, "Updating UserTag status")
                 ' The UserTag steps depend on their order. Every row starts as RQ. Step 3 sets PL
                 ' where a log row has the same registration (or the mobile registration is Null).
@@ -548,7 +548,7 @@ Public Class CYNORENMobileDBBuild
             SQLforAccess.AccessSQL("DROP TABLE TempPsRegDates;", DBName)
             ' Final steps
             Logger.Log(logfilepath, "Completed build UserTag Step 7", LogLevel.Info)
-            If Success = 0 Then
+            If ErrorCount = 0 Then
                 bgWorker.ReportProgress(70, "Updating photo status")
                 ' Both the ID and the registration must match, so a photo stored under an earlier
                 ' registration does not set the flag.
@@ -557,7 +557,7 @@ Public Class CYNORENMobileDBBuild
             End If
 
             ' Build SQLite database
-            If Success = 0 Then
+            If ErrorCount = 0 Then
                 ' A failed SQLite build counts as an error and ends the worker before the upload.
                 ' RunWorkerCompleted then reports the count.
                 Try
@@ -566,7 +566,7 @@ Public Class CYNORENMobileDBBuild
                     BuildSQLDB.SQLitebuild()
                     Logger.Log(logfilepath, "SQLite build completed successfully", LogLevel.Info)
                 Catch ex As Exception
-                    Success += 1
+                    ErrorCount += 1
                     Logger.Log(logfilepath, "Error during SQLite build: " & ex.Message & vbCrLf & "Stack trace: " & ex.StackTrace, LogLevel.Error)
                     MessageBox.Show("SQLite build failed: " & ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Return
@@ -576,12 +576,12 @@ Public Class CYNORENMobileDBBuild
             bgWorker.ReportProgress(90, "Uploading to server")
 
             'runs the LoadtoServer function to upload the SQLite dbase to server
-            If Success = 0 Then
+            If ErrorCount = 0 Then
                 Try
 
                     UploadFile.LoadToServer()
                 Catch ex As Exception
-                    Success += 1
+                    ErrorCount += 1
                     Logger.Log(logfilepath, "Error during upload: " & ex.Message & vbCrLf & "Stack trace: " & ex.StackTrace, LogLevel.Error)
                     MessageBox.Show("Upload failed: " & ex.Message, "Upload Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Return
@@ -665,16 +665,16 @@ Public Class CYNORENMobileDBBuild
             Else
                 ' For other operations, show completion status
                 Dim hasError As Boolean = lblStatus.BackColor = Color.Red OrElse lblStatus.Text.StartsWith("Error:", StringComparison.OrdinalIgnoreCase)
-                ' With Success at zero, a red or "Error:" label left by a step still turns the
+                ' With ErrorCount at zero, a red or "Error:" label left by a step still turns the
                 ' final status into an error.
-                If Success = 0 Then
+                If ErrorCount = 0 Then
                     If Not hasError Then
                         UpdateStatus("Operation completed successfully")
                     Else
                         UpdateStatusWithError("Operation completed with errors. Check logs for details.")
                     End If
                 Else
-                    UpdateStatusWithError("Operation completed with " & Success & " errors. Check logs for details.")
+                    UpdateStatusWithError("Operation completed with " & ErrorCount & " errors. Check logs for details.")
                 End If
             End If
         End If

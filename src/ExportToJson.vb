@@ -35,8 +35,8 @@ Module ExportToJson
                 End Using
             End Using
         Catch ex As Exception
-            ' A failed export adds one to Success. No exception reaches the caller.
-            CYNORENMobileDBBuild.Success += 1
+            ' A failed export adds one to ErrorCount. No exception reaches the caller.
+            CYNORENMobileDBBuild.ErrorCount += 1
             Logger.Log(CYNORENMobileDBBuild.logfilepath, "JSON Export Failed", LogLevel.Error)
             Logger.Log(CYNORENMobileDBBuild.logfilepath, ex.Message.ToString, LogLevel.Error)
         End Try

@@ -15,7 +15,7 @@ Module SQLforAccess
     End Sub
 
     ''' <summary>
-    ''' Errors never propagate from here; a failure only adds one to the shared Success counter and
+    ''' Errors never propagate from here; a failure only adds one to the shared ErrorCount and
     ''' is logged, so callers must check that counter.
     ''' </summary>
     Public Sub ExecuteSQL(SQL As String, connection As OleDbConnection)
@@ -26,7 +26,7 @@ Module SQLforAccess
                 command.ExecuteNonQuery()
             End Using
         Catch myerror As Exception
-            CYNORENMobileDBBuild.Success += 1
+            CYNORENMobileDBBuild.ErrorCount += 1
             Logger.Log(CYNORENMobileDBBuild.logfilepath, "DB Build Failed " & myerror.Message.ToString, LogLevel.Error)
         End Try
     End Sub
@@ -45,13 +45,13 @@ Module SQLforAccess
                     ExecuteSQL(sql, connection)
                     ' The counter is not reset here, so a nonzero value left from an earlier call
                     ' stops the loop after its first command.
-                    If CYNORENMobileDBBuild.Success > 0 Then Exit For 'Will stop builds if any command FAILS
+                    If CYNORENMobileDBBuild.ErrorCount > 0 Then Exit For 'Will stop builds if any command FAILS
                 Next
             End Using
 
         Catch myerror As Exception
             ' Reached when opening fails, which counts as a failed build too.
-            CYNORENMobileDBBuild.Success += 1
+            CYNORENMobileDBBuild.ErrorCount += 1
             Logger.Log(CYNORENMobileDBBuild.logfilepath, "DB Build Failed " & myerror.Message.ToString, LogLevel.Error)
         End Try
     End Sub

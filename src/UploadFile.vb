@@ -860,7 +860,7 @@ Module UploadFile
     End Function
 
     Public Sub LoadToServer()
-        If CYNORENMobileDBBuild.Success <> 0 Then
+        If CYNORENMobileDBBuild.ErrorCount <> 0 Then
             Logger.Log(CYNORENMobileDBBuild.logfilepath, "Skipping upload due to previous step failures", LogLevel.Warning)
             Exit Sub
         End If
@@ -877,7 +877,7 @@ Module UploadFile
                 Dim errorMessage = "Error: File not found - " & GetFilePath()
                 Logger.Log(CYNORENMobileDBBuild.logfilepath, errorMessage, LogLevel.Error)
                 CYNORENMobileDBBuild.UpdateStatusWithError(errorMessage)
-                CYNORENMobileDBBuild.Success = 1
+                CYNORENMobileDBBuild.ErrorCount = 1
                 Throw New Exception(errorMessage)
             End If
 
@@ -934,19 +934,19 @@ Module UploadFile
                 Dim errorMessage = $"Database file uploaded successfully, but db-info.json failed: {jsonUploadError}"
                 Logger.Log(CYNORENMobileDBBuild.logfilepath, errorMessage, LogLevel.Error)
                 CYNORENMobileDBBuild.UpdateStatusWithError(errorMessage)
-                CYNORENMobileDBBuild.Success = 1
+                CYNORENMobileDBBuild.ErrorCount = 1
                 Throw New Exception(errorMessage)
             ElseIf Not dbUploaded AndAlso jsonUploaded Then
                 Dim errorMessage = $"db-info.json uploaded successfully, but database file failed: {dbUploadError}"
                 Logger.Log(CYNORENMobileDBBuild.logfilepath, errorMessage, LogLevel.Error)
                 CYNORENMobileDBBuild.UpdateStatusWithError(errorMessage)
-                CYNORENMobileDBBuild.Success = 1
+                CYNORENMobileDBBuild.ErrorCount = 1
                 Throw New Exception(errorMessage)
             Else
                 Dim errorMessage = $"Both uploads failed. Database file: {dbUploadError}. db-info.json: {jsonUploadError}"
                 Logger.Log(CYNORENMobileDBBuild.logfilepath, errorMessage, LogLevel.Error)
                 CYNORENMobileDBBuild.UpdateStatusWithError(errorMessage)
-                CYNORENMobileDBBuild.Success = 1
+                CYNORENMobileDBBuild.ErrorCount = 1
                 Throw New Exception(errorMessage)
             End If
 
@@ -954,7 +954,7 @@ Module UploadFile
             Dim errorMessage = "Upload failed due to an unexpected error."
             Logger.Log(CYNORENMobileDBBuild.logfilepath, errorMessage & ": " & ex.ToString(), LogLevel.Error)
             CYNORENMobileDBBuild.UpdateStatusWithError(errorMessage & vbCrLf & ex.Message)
-            CYNORENMobileDBBuild.Success = 1
+            CYNORENMobileDBBuild.ErrorCount = 1
             Throw
         End Try
     End Sub

@@ -27,7 +27,7 @@ Public Class BuildDatabaseTests
     Public Sub BuildDatabase_BuildsTheMobileDatabaseFromAccessAndUploadsIt()
         Using ftp As New FtpServer(), form As New CYNORENMobileDBBuild()
             form.Show()
-            CYNORENMobileDBBuild.Success = 1 ' as an earlier build in this session left it
+            CYNORENMobileDBBuild.ErrorCount = 1 ' as an earlier build in this session left it
             form.btnBuildDatabase.PerformClick()
             WaitFor(Function() form.btnExit.Enabled)
             Assert.Equal("Operation completed successfully", form.lblStatus.Text)
@@ -49,12 +49,12 @@ Public Class BuildDatabaseTests
     Public Sub SQLiteBuild_CountsAFailureToLoadOrToSave()
         RunSql(CYNORENMobileDBBuild.DBName, "INSERT INTO CYNORENMobile (AircraftID, Registration) VALUES (1, 'G-ABCD'), (1, 'G-ABCE');")
         Assert.Single(AnsweringDialogs(Sub() BuildSQLDB.SQLitebuild(), "OK"))
-        Assert.Equal(1, CYNORENMobileDBBuild.Success)
+        Assert.Equal(1, CYNORENMobileDBBuild.ErrorCount)
 
         RunSql(CYNORENMobileDBBuild.DBName, "DELETE FROM CYNORENMobile WHERE Registration = 'G-ABCE';")
         Directory.CreateDirectory(mobileDatabase)
         Assert.Single(AnsweringDialogs(Sub() BuildSQLDB.SQLitebuild(), "OK"))
-        Assert.Equal(2, CYNORENMobileDBBuild.Success)
+        Assert.Equal(2, CYNORENMobileDBBuild.ErrorCount)
     End Sub
 
     <Fact>
@@ -97,7 +97,7 @@ Public Class BuildDatabaseTests
     <Fact>
     Public Sub ExecuteMultipleSQL_StopsAtTheFirstStatementThatFails()
         SQLforAccess.ExecuteMultipleSQL({"INSERT INTO loggedhex (ID) VALUES (1)", "INSERT INTO NoSuchTable VALUES (2)", "INSERT INTO loggedhex (ID) VALUES (3)"}, CYNORENMobileDBBuild.DBName)
-        Assert.Equal(1, CYNORENMobileDBBuild.Success)
+        Assert.Equal(1, CYNORENMobileDBBuild.ErrorCount)
         Assert.Equal({"1"}, Rows(CYNORENMobileDBBuild.DBName, "SELECT ID FROM loggedhex"))
     End Sub
 End Class

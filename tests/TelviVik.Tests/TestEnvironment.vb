@@ -50,7 +50,7 @@ Public Module TestEnvironment
         RunSql(TelviVik.CYNORENMobileDBBuild.DBName, File.ReadAllText(Path.Combine(Output, "Schema", "LoggedMobile.sql")) & File.ReadAllText(Path.Combine(Output, "Data", "member.sql")))
         File.Delete(TelviVik.My.MySettings.Default.dtset)
         RunSql(TelviVik.My.MySettings.Default.dtset, File.ReadAllText(Path.Combine(Output, "Schema", "dtset.sql")) & "INSERT INTO MsSysBuilder VALUES ('Test Member', 'TM', NULL);")
-        TelviVik.CYNORENMobileDBBuild.Success = 0
+        TelviVik.CYNORENMobileDBBuild.ErrorCount = 0
         TelviVik.CYNORENMobileDBBuild.CYNORENUsername = "testmember"
         TelviVik.CYNORENMobileDBBuild.connectionstring = TelviVik.ConnectionType.GetACEConnection()
         TelviVik.UploadFile.SaveCredentials("member", "secret")
