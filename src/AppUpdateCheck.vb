@@ -77,7 +77,7 @@ Module AppUpdateCheck
         Catch er As Exception
             ' A missing updater or a failed start lands here, and the run goes on with CarryOn
             ' unchanged.
-            Logger.Log(CYNORENMobileDBBuild.logfilepath, "Error checking for App Update: " & er.Message.ToString, LogLevel.Error)
+            Logger.Log(CYNORENMobileDBBuild.logfilepath, "Error checking for App Update: " & er.Message, LogLevel.Error)
         End Try
     End Sub
 End Module

@@ -10,10 +10,10 @@ Module ExportToJson
     ''' </summary>
     Public Sub ExportCYNORENMobileToJson(DBName As String, OutputFile As String)
         Try
-            Dim dumaquery As String = "SELECT AircraftID, Aircraft, ModeS, ModeSCountry, Registration, ICAOTypecode, SerialNo, RegisteredOwners, OperatorFlagCode, MuseumLocation, FKnonefield, FKCMXO, LastModified FROM CYNORENMobile"
+            Dim query As String = "SELECT AircraftID, Aircraft, ModeS, ModeSCountry, Registration, ICAOTypecode, SerialNo, RegisteredOwners, OperatorFlagCode, MuseumLocation, FKnonefield, FKCMXO, LastModified FROM CYNORENMobile"
             Using connection As New OleDbConnection(CYNORENMobileDBBuild.connectionstring & DBName & ";")
                 connection.Open()
-                Using command As New OleDbCommand(dumaquery, connection)
+                Using command As New OleDbCommand(query, connection)
                     Using reader As OleDbDataReader = command.ExecuteReader()
                         Dim tableData As New List(Of Dictionary(Of String, Object))()
                         While reader.Read()
@@ -38,7 +38,7 @@ Module ExportToJson
             ' A failed export adds one to ErrorCount. No exception reaches the caller.
             CYNORENMobileDBBuild.ErrorCount += 1
             Logger.Log(CYNORENMobileDBBuild.logfilepath, "JSON Export Failed", LogLevel.Error)
-            Logger.Log(CYNORENMobileDBBuild.logfilepath, ex.Message.ToString, LogLevel.Error)
+            Logger.Log(CYNORENMobileDBBuild.logfilepath, ex.Message, LogLevel.Error)
         End Try
     End Sub
 End Module

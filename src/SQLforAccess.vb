@@ -27,7 +27,7 @@ Module SQLforAccess
             End Using
         Catch myerror As Exception
             CYNORENMobileDBBuild.ErrorCount += 1
-            Logger.Log(CYNORENMobileDBBuild.logfilepath, "DB Build Failed " & myerror.Message.ToString, LogLevel.Error)
+            Logger.Log(CYNORENMobileDBBuild.logfilepath, "DB Build Failed " & myerror.Message, LogLevel.Error)
         End Try
     End Sub
 
@@ -52,7 +52,7 @@ Module SQLforAccess
         Catch myerror As Exception
             ' Reached when opening fails, which counts as a failed build too.
             CYNORENMobileDBBuild.ErrorCount += 1
-            Logger.Log(CYNORENMobileDBBuild.logfilepath, "DB Build Failed " & myerror.Message.ToString, LogLevel.Error)
+            Logger.Log(CYNORENMobileDBBuild.logfilepath, "DB Build Failed " & myerror.Message, LogLevel.Error)
         End Try
     End Sub
 

@@ -48,7 +48,7 @@ Module UploadFile
             OrElse msg.Contains("connection was closed")
     End Function
 
-    ' Dynamic server URL based on mode - now uses CYNORENUsername for live mode
+    ' Dynamic server URL based on mode - uses CYNORENUsername for live mode
     Private Function GetServerUrl() As String
         If HTTPSUpload.DemoMode = False Then
             Return My.Settings.ServerUrl & "database_upload.php?username=" & CYNORENMobileDBBuild.CYNORENUsername
@@ -358,7 +358,7 @@ Module UploadFile
     Private Function UploadFileViaHttpsRegular(localFilePath As String, remoteFileName As String) As FtpUploadResult
         Try
 
-            ' Dynamic upload URL based on mode - now uses CYNORENUsername for live mode
+            ' Dynamic upload URL based on mode - uses CYNORENUsername for live mode
             Dim uploadUrl As String
             If HTTPSUpload.DemoMode Then
                 uploadUrl = My.Settings.ServerUrl & "database_upload.php?demo=true"
