@@ -637,26 +637,6 @@ Public Class CYNORENMobileDBBuild
         Else
             ' Handle different operations on completion
             If currentOperation = "ProcessLogs" Then
-                ' For log processing, check the failed records file
-                Try
-                    ' Same folder as DBName. The failed and dropped record files are expected in
-                    ' this directory.
-                    Dim lastFailedRecordsPath As String = System.IO.Path.Combine(My.Settings.DataFolder, "LastFailedRecords.json")
-                    If System.IO.File.Exists(lastFailedRecordsPath) Then
-                        Dim failedRecordsJson As String = System.IO.File.ReadAllText(lastFailedRecordsPath)
-                        Dim failedRecords As Newtonsoft.Json.Linq.JArray = Newtonsoft.Json.Linq.JArray.Parse(failedRecordsJson)
-                        Dim failedCount As Integer = failedRecords.Count
-                    End If
-                Catch ex As Exception
-                    ' Ignore errors in status check
-                End Try
-
-                ' Check for failed files and show edit button if needed
-                CheckForFailedRecords()
-
-                ' Check for dropped records and show button if needed
-                CheckForDroppedRecords()
-
                 ' Check for failed files and show edit button if needed
                 CheckForFailedRecords()
 
